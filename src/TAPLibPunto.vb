@@ -865,7 +865,7 @@ Public Class TAPLibPunto
                         EnviarMensaje(drMO)
                         If drMO.Item("Aprobado") Then
                             If objTra.ActualizarTarjetaOFF(drOff.Item("TpfId"), drMO.Item("Transaccion"), drMO.Item("Ticket"), "X", True) Then
-                                drOff.Item("TpfId") = drMO.Item("Transaccion")
+                                drOff.Item("TpfTransId") = drMO.Item("Transaccion")
                                 drOff.Item("TpfTicket") = drMO.Item("Ticket")
                                 If Not ProcesarConfirmar(drOff, sCod, sResp) Then
                                     drMen.Item("CodRespuesta") = sCod
@@ -1775,7 +1775,7 @@ Public Class TAPLibPunto
                 sCmp = dcC.ColumnName
                 ' TpfId is skipped, so the posted row does not take the offline row's id.
                 If sCmp <> "TpfId" AndAlso Mid(sCmp, 1, 3) = "Tpf" Then
-                    If objLibBase.ExTablaCampo(drTra.Table, dcC.ColumnName) Then
+                    If objLibBase.ExTablaCampo(drTra.Table, "Tpo" & Mid(dcC.ColumnName, 4)) Then
                         sCmp = Mid(dcC.ColumnName, 4)
                         drTra.Item("Tpo" & sCmp) = drOFF.Item("Tpf" & sCmp)
                     End If
