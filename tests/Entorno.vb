@@ -51,6 +51,11 @@ Public Class Entorno
         Esperar(Function() Not Base.NadTCPCliente.Conectado)
     End Sub
 
+    ''' <summary>Stops (or lets go on) the stand-in's process without closing the link.</summary>
+    Public Sub PausarServidor(ByVal Pausa As Boolean)
+        Process.Start("kill", If(Pausa, "-STOP ", "-CONT ") & oServidor.Id).WaitForExit()
+    End Sub
+
     ''' <summary>Waits for the link and, outside link mode, for the keys of the session.</summary>
     Public Sub EsperarSesion()
         Esperar(Function() Base.NadTCPCliente.Conectado AndAlso (Base.ComProcesa = 2 OrElse Base.TAPTClienteClave.ClaveID = 2))

@@ -319,6 +319,24 @@ Public Class TAPLibPuntoTests
     End Sub
 
     <Fact>
+    Public Sub CancelarCortaLaEsperaConCodigo99()
+        Using e As New Entorno
+            Dim drMen As DataRow = e.Mensaje("V")
+            e.PausarServidor(True)
+            Try
+                Task.Delay(1500).ContinueWith(Sub() e.Base.NadMensaje.Cancelar = True)
+                Dim dInicio As Date = Date.Now
+                Assert.False(e.Punto.ProcesarTarjeta(drMen))
+                Assert.Equal("99", drMen("CodRespuesta"))
+                Assert.InRange((Date.Now - dInicio).TotalSeconds, 1, 10)
+            Finally
+                e.Base.NadMensaje.Cancelar = False
+                e.PausarServidor(False)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub OperacionesRechazadasPorValidacion()
         Using e As New Entorno
             Dim drMen As DataRow = e.Mensaje("Z")

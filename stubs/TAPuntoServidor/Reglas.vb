@@ -39,6 +39,9 @@ Public Class Reglas
         If Trim(dr("CodComercio")) = "" OrElse Trim(dr("CodComercio")) = "0" Then dr("CodComercio") = "C" & sEmpresa
         Dim sTerminal As String = sEmpresa & "|" & sCaja & "|" & Trim(dr("IdTerminal"))
         Dim sTarjeta As String = Trim(dr("NroTarjeta"))
+        ' An offline sale carries only the last four digits in NroTarjeta: its card is the one in TrackII.
+        Dim sPista As String = Trim(dr("TrackII")).TrimStart(";"c).Split("="c)(0)
+        If sPista <> "" AndAlso sPista.All(AddressOf Char.IsDigit) Then sTarjeta = sPista
         Dim sProceso As String = Trim(dr("CodProceso"))
         Dim nId As Integer = dr("Transaccion")
         Dim oTra As Transaccion = Nothing
