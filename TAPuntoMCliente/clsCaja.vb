@@ -36,8 +36,8 @@ Public Class clsCaja
     End Function
 
     ''' <summary>
-    ''' Inserts or overwrites the terminal row and the card's plan row. Company, register and
-    ''' concentrator of both come from the terminal row.
+    ''' Inserts or overwrites the terminal row and the card's plan row, each with its own company,
+    ''' register and concentrator.
     ''' </summary>
     Public Function GrabarTarjetaCaja(ByVal Terminal As DataRow, ByVal Plan As DataRow) As Boolean
         Transaccion(NadDato, True,
@@ -45,7 +45,7 @@ Public Class clsCaja
                 NadDato.Ejecutar("INSERT OR REPLACE INTO TarjetaCaja (EmpId, CajId, ConId, TrcIDTerminal, TrcCodComCierre) VALUES (@p0, @p1, @p2, @p3, @p4)",
                     Terminal.Item("EmpId"), Terminal.Item("CajId"), Terminal.Item("ConId"), Terminal.Item("TrcIDTerminal"), Terminal.Item("TrcCodComCierre"))
                 NadDato.Ejecutar("INSERT OR REPLACE INTO TarjetaCajaPlan (EmpId, CajId, ConId, TarId, TcpCodComercio, TcpCodComDolar) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)",
-                    Terminal.Item("EmpId"), Terminal.Item("CajId"), Terminal.Item("ConId"), Plan.Item("TarId"), Plan.Item("TcpCodComercio"), Plan.Item("TcpCodComDolar"))
+                    Plan.Item("EmpId"), Plan.Item("CajId"), Plan.Item("ConId"), Plan.Item("TarId"), Plan.Item("TcpCodComercio"), Plan.Item("TcpCodComDolar"))
             End Sub)
         Return True
     End Function

@@ -47,6 +47,10 @@ Public Class clsTransPunto
         Return True
     End Function
 
+    Public Function UltimaTransaccionOFF(ByVal Empresa As String, ByVal Caja As String) As DataTable
+        Return Consultar(NadDato, SQL_OFF & " WHERE Tpf.EmpId = @p0 AND Tpf.CajId = @p1 ORDER BY Tpf.TpfId DESC LIMIT 1", Empresa, Caja)
+    End Function
+
     Public Function BorrarTarjetaPuntoOFF(ByVal TpfId As Integer) As Boolean
         Return NadDato.Ejecutar("DELETE FROM TransPuntoOFF WHERE TpfId = @p0", TpfId) > 0
     End Function

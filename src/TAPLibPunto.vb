@@ -671,7 +671,7 @@ Public Class TAPLibPunto
         Else
             dtTra = objTra.UltimaTransaccion(objLibBase.Empresa, objLibBase.Caja)
             If dtTra.Rows.Count = 0 Then
-                dtTra = objTra.UltimaTransaccion(objLibBase.Empresa, objLibBase.Caja)
+                dtTra = objTra.UltimaTransaccionOFF(objLibBase.Empresa, objLibBase.Caja)
                 If dtTra.Rows.Count = 0 Then
                     Throw New TAPError("No Existe Registro de TransPunto", Nothing)
                 End If
@@ -1297,7 +1297,7 @@ Public Class TAPLibPunto
             Dim drTcp As System.Data.DataRow
             drTcp = objCaj.CrearTarjetaCajaPlan.NewRow
             drTcp.Item("EmpId") = drMen.Item("Empresa")
-            drTcp.Item("ConId") = drMen.Item("Caja")
+            drTcp.Item("CajId") = drMen.Item("Caja")
             drTcp.Item("TrcIDTerminal") = drMen.Item("IdTerminal")
             drTcp.Item("ConId") = drMen.Item("IDConcentrador")
             drTcp.Item("TarId") = drMen.Item("IdTarjeta")
@@ -1548,10 +1548,10 @@ Public Class TAPLibPunto
 
             nC = nT + nD + nA
             mNet = Mc - (Md + Ma)
-            ' Adds a combined count and the net C - (G + F). Positives use 12 digits and
-            ' others use 11, so a negative net keeps 12 characters with its sign. For example,
-            ' a net of -5.00 gives "-00000000500". A net of zero comes out as 11 zeros.
-            sCad = Format(Tc, "0000") & Format(Mc * 100, "000000000000") & Format(Td, "0000") & Format(Md * 100, "000000000000") & Format(Ta, "0000") & Format(Ma * 100, "000000000000") & Format(nC, "0000") & Format(mNet * 100, IIf(mNet > 0, "000000000000", "00000000000"))
+            ' Adds a combined count and the net C - (G + F). Zero and positives use 12 digits
+            ' and negatives 11, so a negative net keeps 12 characters with its sign. For
+            ' example, a net of -5.00 gives "-00000000500".
+            sCad = Format(Tc, "0000") & Format(Mc * 100, "000000000000") & Format(Td, "0000") & Format(Md * 100, "000000000000") & Format(Ta, "0000") & Format(Ma * 100, "000000000000") & Format(nC, "0000") & Format(mNet * 100, IIf(mNet >= 0, "000000000000", "00000000000"))
         End If
         Return sCad
     End Function

@@ -129,11 +129,12 @@ Public Class TAPLibTcpCliente
     Public WriteOnly Property HostRemoto() As String
         Set(ByVal Value As String)
             If mHostRemoto <> Value Then
+                ' Stored first, so that the reconnect below goes to the new host.
+                mHostRemoto = Value
                 If mConectado Then
                     ConectarSocket()
                 End If
             End If
-            mHostRemoto = Value
         End Set
     End Property
 
@@ -261,6 +262,10 @@ Public Class TAPLibTcpCliente
             ' While this is set, TimerConexion and Conectar start no parallel attempt.
             mInicializando = True
             mConectado = False
+            ' The socket being replaced is closed, so its connection and pending receive end.
+            If Not IsNothing(sctCliente) Then
+                sctCliente.Close()
+            End If
             sctCliente = Nothing
             Dim HostIP() As IPAddress
             HostIP = CType(ResolverIPHost(Trim(mHostRemoto)), IPAddress())
@@ -372,13 +377,19 @@ Public Class TAPLibTcpCliente
         Try
             Dim State As StateObject = CType(ar.AsyncState, StateObject)
             Dim workSocket As Socket = State.workSocket
+            ' The reader of a socket that a reconnect closed and replaced ends here, and leaves
+            ' the new link alone.
+            If workSocket IsNot sctCliente Then
+                Return
+            End If
             SyncLock workSocket
                 bytesRead = workSocket.EndReceive(ar)
             End SyncLock
             ' Zero bytes means the host closed its side.
             If bytesRead > 0 Then
-                ' ASCII decoding turns any byte above 127 into '?'.
-                sMensaje = System.Text.Encoding.ASCII.GetString(State.buffer, 0, bytesRead)
+                ' ASCII decoding turns any byte above 127 into '?'. The text is added to what
+                ' is left of a frame that an earlier receive began.
+                sMensaje &= System.Text.Encoding.ASCII.GetString(State.buffer, 0, bytesRead)
                 ProcesoMensaje(sMensaje)
                 ' Re-arms the receive with the same state and buffer, so only one receive is
                 ' outstanding at a time.
@@ -410,20 +421,26 @@ Public Class TAPLibTcpCliente
             Dim PIni As Integer
 
             PIni = Mensaje.IndexOf(ChrW(2))
-            If PIni >= 0 Then
+            sMensaje = ""
+            Do While PIni >= 0
                 ' Any framed message counts as activity, so echoes are only sent after 240 s
                 ' of silence.
                 dTiempoEcho = Date.Now
                 Mensaje = Mensaje.Substring(PIni + 1)
                 ' Frame layout is STX, a 4-digit length, then the payload. For example, STX
-                ' "0005HELLO" raises "HELLO". Only the first frame in one receive is raised,
-                ' and it is raised only if its whole payload arrived in that receive.
+                ' "0005HELLO" raises "HELLO". Each whole frame is raised in turn; a frame whose
+                ' payload has not all arrived stays in sMensaje for the next receive.
+                sMensaje = ChrW(2) & Mensaje
                 TamLong = Fto.CTInt(Mensaje.Substring(0, 4))
-                If Mensaje.Length >= TamLong + 4 Then
-                    Dim MensajeActual As String = Mensaje.Substring(4, TamLong)
-                    RaiseEvent NuevoMensaje(MensajeActual)
+                If Mensaje.Length < TamLong + 4 Then
+                    Exit Do
                 End If
-            End If
+                sMensaje = ""
+                Dim MensajeActual As String = Mensaje.Substring(4, TamLong)
+                RaiseEvent NuevoMensaje(MensajeActual)
+                Mensaje = Mensaje.Substring(TamLong + 4)
+                PIni = Mensaje.IndexOf(ChrW(2))
+            Loop
         Catch ex As Exception
         End Try
     End Sub

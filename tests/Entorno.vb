@@ -61,7 +61,7 @@ Public Class Entorno
         Esperar(Function() Base.NadTCPCliente.Conectado AndAlso (Base.ComProcesa = 2 OrElse Base.TAPTClienteClave.ClaveID = 2))
     End Sub
 
-    Private Sub Esperar(ByVal Condicion As Func(Of Boolean))
+    Public Shared Sub Esperar(ByVal Condicion As Func(Of Boolean))
         Dim dLimite As Date = Date.Now.AddSeconds(15)
         While Not Condicion() AndAlso Date.Now < dLimite
             Threading.Thread.Sleep(50)

@@ -14,6 +14,8 @@ Public Class TAPLibPuntoTests
             Assert.True(CInt(drMen("Transaccion")) > 0)
             Assert.Equal(CInt(drMen("Transaccion")), CInt(dt.Rows(0)("TpoTransId")))
             Assert.Equal(0, e.Consulta("SELECT * FROM TransPuntoOFF").Rows.Count)
+            ' The terminal and merchant code that the reply brought are kept for the register.
+            Assert.Equal(1, e.Consulta("SELECT * FROM TarjetaCajaPlan WHERE CajId = '1' AND ConId = 1 AND TarId = 1").Rows.Count)
         End Using
     End Sub
 
@@ -120,6 +122,9 @@ Public Class TAPLibPuntoTests
             drMen("TrackII") = Entorno.NRO_TARJETA & "=2912"
             Assert.True(e.Punto.GrabarTransOFF(drMen))
             Assert.NotEqual(drMen("TrackII"), e.Consulta("SELECT TpfTrackII FROM TransPuntoOFF").Rows(0)(0))
+            ' While the sale is only queued, the reprint takes it from the queue.
+            e.Punto.ReImprimirTicket("A")
+            Assert.Contains("ACREDITACION PUNTOS", e.Punto.TextoImpresion)
             Assert.True(e.Vender("A", 10D)("Aprobado"))
             Dim dt As DataTable = e.Consulta("SELECT * FROM TransPunto WHERE TpoNroDocumento = 'OFF1'")
             Assert.Equal(1, dt.Rows.Count)
@@ -405,6 +410,46 @@ Public Class PartesTests
             Assert.Equal("", e.Base.DesEncCampoBD("9012", 2))
             Assert.Equal("", e.Base.DesEncCampoBD("", 7))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub EnlaceArmaCadaTramaYCambiaDeHost()
+        Dim oViejo As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        oViejo.Start()
+        Dim nPuerto As Integer = CType(oViejo.LocalEndpoint, Net.IPEndPoint).Port
+        Dim oNuevo As New Net.Sockets.TcpListener(Net.IPAddress.Parse("127.0.0.2"), nPuerto)
+        oNuevo.Start()
+        Dim oTcp As New TAPLibTcpCliente
+        Dim aRecibidos As New Concurrent.ConcurrentQueue(Of String)
+        AddHandler oTcp.NuevoMensaje, Sub(sMensaje) aRecibidos.Enqueue(sMensaje)
+        Try
+            oTcp.HostRemoto = "127.0.0.1"
+            oTcp.PortRemoto = nPuerto
+            oTcp.Conectar()
+            Dim oStream As Net.Sockets.NetworkStream = oViejo.AcceptTcpClient().GetStream()
+            ' Two frames in one read, then one frame split over two reads.
+            For Each sParte As String In {ChrW(2) & "0003ABC" & ChrW(2) & "0003DEF" & ChrW(2) & "0005HE", "LLO"}
+                Threading.Thread.Sleep(500)
+                oStream.Write(Text.Encoding.ASCII.GetBytes(sParte), 0, sParte.Length)
+            Next
+            Entorno.Esperar(Function() aRecibidos.Count = 3)
+            Assert.Equal({"ABC", "DEF", "HELLO"}, aRecibidos.ToArray())
+            ' A new host while connected: the link moves to it, and the old socket is closed.
+            oTcp.HostRemoto = "127.0.0.2"
+            Assert.True(oNuevo.Pending())
+            oStream.ReadTimeout = 5000
+            Assert.Equal(0, oStream.Read(New Byte(0) {}, 0, 1))
+            ' The new link stays up: the old socket's reader does not close it, so no second
+            ' connection follows.
+            Dim oNuevaConexion As Net.Sockets.TcpClient = oNuevo.AcceptTcpClient()
+            Threading.Thread.Sleep(1000)
+            Assert.False(oNuevo.Pending())
+        Finally
+            oTcp.Liberar()
+            oTcp.CerrarConexion()
+            oViejo.Stop()
+            oNuevo.Stop()
+        End Try
     End Sub
 
     <Fact>
