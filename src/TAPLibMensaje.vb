@@ -131,7 +131,7 @@ Public Class TAPLibMensaje
                 Application.DoEvents()
             End While
 
-            If Information.IsNothing(drResp) = False AndAlso MsResp.Trim <> "" Then
+            If IsNothing(drResp) = False AndAlso MsResp.Trim <> "" Then
                 Respuesta = MsResp
                 Resp = True
             Else
@@ -253,7 +253,7 @@ Public Class TAPLibMensaje
 
         ' The fixed 10-character code plus "@P" gives replies the same offset-12 layout that
         ' ProcesarMensaje expects.
-        Resultado = "_INICIOSESION_" & Format("TSCLIE0010", "") & "@P" & Resultado
+        Resultado = "_INICIOSESION_" & "TSCLIE0010" & "@P" & Resultado
 
         NadTcp.EnviarMensaje(Resultado)
 

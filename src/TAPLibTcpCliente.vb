@@ -94,10 +94,10 @@ Public Class TAPLibTcpCliente
             If mConectado = True Then
                 Dim vdif As Int64 = 0
                 vdif = DateDiff(DateInterval.Second, dTiempoEcho, Date.Now())
-                ' Math.Abs(240) is 240. After more than 240 s with no framed traffic, an echo
-                ' is sent and marked unanswered. On the next tick, about 240 s later, the else
-                ' branch closes the link if no "_CN_" has come back.
-                If vdif > Math.Abs(240) Then
+                ' After more than 240 s with no framed traffic, an echo is sent and marked
+                ' unanswered. On the next tick, about 240 s later, the else branch closes the
+                ' link if no "_CN_" has come back.
+                If vdif > 240 Then
                     bRespuestaEcho = False
                     dTiempoEcho = Date.Now()
                     ' EnviarMensaje frames this like any payload, so the wire carries STX
@@ -307,15 +307,15 @@ Public Class TAPLibTcpCliente
         Dim ipep As IPAddress
         Dim sipep() As IPAddress = Nothing
         Dim myIPHE As IPHostEntry = Nothing
-        Dim resutlIP As Array = Nothing
+        Dim resultIP As Array = Nothing
 
         Try
             ' A literal IP address skips DNS entirely.
             ipep = IPAddress.Parse(HostIp)
             sipep = New IPAddress(1) {}
             sipep(0) = ipep
-            resutlIP = CType(sipep, Array)
-            Return resutlIP
+            resultIP = sipep
+            Return resultIP
         Catch ex As Exception
         End Try
         Try
@@ -332,9 +332,9 @@ Public Class TAPLibTcpCliente
             End Try
         End If
         If Not IsNothing(myIPHE) Then
-            resutlIP = myIPHE.AddressList()
+            resultIP = myIPHE.AddressList()
         End If
-        Return resutlIP
+        Return resultIP
     End Function
 
     Private Function ConectarIPAddress(ByVal IPad As IPAddress) As Boolean
