@@ -393,9 +393,9 @@ Public Class TAPLibPunto
         ' Errors while confirming are ignored and the method still returns True. The row stays
         ' at X, and ProcesarOffLine resends it.
         Try
-            Dim sXml As String = ""
-            Dim sPrep As String = ""
-            ProcesarConfirmar(drOFF, sXml, sPrep)
+            Dim sCod As String = ""
+            Dim sResp As String = ""
+            ProcesarConfirmar(drOFF, sCod, sResp)
         Catch ex As Exception
         End Try
         drMen.Item("Aprobado") = True
@@ -464,13 +464,13 @@ Public Class TAPLibPunto
             dtParam = objParam.ConsTarjetaParam(Empresa, "", IdTar, 0)
             If dtParam.Rows.Count = 0 Then
                 Dim dtEmp As DataTable = oEmp.ConsEmpId(Empresa)
-                Dim nI As Integer
+                Dim nGrpId As Integer
                 If dtEmp.Rows.Count > 0 Then
-                    nI = dtEmp(0).Item("EmgGrpId")
+                    nGrpId = dtEmp(0).Item("EmgGrpId")
                 Else
-                    nI = 0
+                    nGrpId = 0
                 End If
-                dtParam = objParam.ConsTarjetaParam("", "", IdTar, nI)
+                dtParam = objParam.ConsTarjetaParam("", "", IdTar, nGrpId)
                 If dtParam.Rows.Count = 0 Then
                     dtParam = objParam.ConsTarjetaParam("", "", IdTar, 0)
                 End If
@@ -798,10 +798,10 @@ Public Class TAPLibPunto
             If nCajPPPuerto >= 0 Then
                 If Not objLibBase.ApWEB Then
                     ' The chip reader is used only for model 2 outside the web application.
-                    If nCajPPModelo = 2 Then nCajTipoTerminal = TIPO_TERMINAL.LectorChip
+                    If nCajPPModelo = TIPO_PPMODELO.ppVFVX800CHIP Then nCajTipoTerminal = TIPO_TERMINAL.LectorChip
                 End If
             Else
-                nCajPPModelo = -1
+                nCajPPModelo = TIPO_PPMODELO.ppNo
             End If
         End If
     End Sub
@@ -963,13 +963,13 @@ Public Class TAPLibPunto
                 dtTar.DefaultView.RowFilter = "ConId = " & drTar.Item("ConId")
                 drMen.Item("Tarjeta") = dtTar.DefaultView(0).Row.Item("TarNombre")
 
-                Dim bDetalleFallo As Boolean = False
+                Dim bConDetalle As Boolean = False
                 NotificarCierre(drMen.Item("Empresa"), drMen.Item("Deposito"), drMen.Item("Caja"), drMen.Item("Tarjeta"), "T", 0, 0, 0, 0, 0, 0, "00", "Verificando si hay Transacciones Off Line a ser Enviadas")
                 If ProcesarOffLine(drMen) Then
                     drCie = CrearCierre(drMen.Item("Empresa"), drTar.Item("CajId"), drMen.Item("Deposito"), drTar.Item("ConId"), drMen.Item("IdTarjeta"), drTar.Item("TrcIDTerminal"), drMen.Item("Tarjeta"), "T", "00", 0, nTc, nTd, nTa, dMc, dMd, dMa)
                     ' A non-empty totals string means the lot had redemption activity. Only
                     ' then is a close receipt printed below.
-                    bDetalleFallo = Trim(drCie.Item("TextoAdicional")) <> ""
+                    bConDetalle = Trim(drCie.Item("TextoAdicional")) <> ""
                     NotificarCierre(drMen.Item("Empresa"), drMen.Item("Deposito"), drMen.Item("Caja"), drMen.Item("Tarjeta"), "T", nTc, nTd, nTa, dMc, dMd, dMa, "00", "PROCESANDO CIERRE CAJA")
                     Threading.Thread.Sleep(100)
                     EnviarMensaje(drCie)
@@ -1012,7 +1012,7 @@ Public Class TAPLibPunto
                     drMen.Item("Respuesta") = drCie.Item("Respuesta")
                     drMen.Item("Lote") = drCie.Item("Lote")
                 End If
-                If bDetalleFallo Then
+                If bConDetalle Then
                     If drMen.Item("Aprobado") Then
                         If objLibBase.Imprime AndAlso Fto.CTInt(drMen.Item("Lote")) > 0 Then ImprimirTicket(drCie)
                     End If
@@ -1207,23 +1207,23 @@ Public Class TAPLibPunto
         ' above, because a D or G request returned True earlier.
         If drMs.Item("Operacion") = "E" Then
             If HabilitarParametro(27, dtPar) = False Then
-                drMs.Item("Respuesta") = "Tarjeta " & drMs.Item("Tarjeta") & Chr(32) & "No Permite Anualcion Acreditacion"
+                drMs.Item("Respuesta") = "Tarjeta " & drMs.Item("Tarjeta") & " No Permite Anualcion Acreditacion"
                 Exit Function
             End If
         ElseIf drMs.Item("Operacion") = "D" Then
             If HabilitarParametro(28, dtPar) = False Then
-                drMs.Item("Respuesta") = "Tarjeta " & drMs.Item("Tarjeta") & Chr(32) & "No Permite Devolucion Acreditacion"
+                drMs.Item("Respuesta") = "Tarjeta " & drMs.Item("Tarjeta") & " No Permite Devolucion Acreditacion"
                 Exit Function
             End If
         End If
         If drMs.Item("Operacion") = "F" Then
             If HabilitarParametro(37, dtPar) = False Then
-                drMs.Item("Respuesta") = "Tarjeta " & drMs.Item("Tarjeta") & Chr(32) & "No Permite Anualcion Canje"
+                drMs.Item("Respuesta") = "Tarjeta " & drMs.Item("Tarjeta") & " No Permite Anualcion Canje"
                 Exit Function
             End If
         ElseIf drMs.Item("Operacion") = "G" Then
             If HabilitarParametro(38, dtPar) = False Then
-                drMs.Item("Respuesta") = "Tarjeta " & drMs.Item("Tarjeta") & Chr(32) & "No Permite Devolucion Canje"
+                drMs.Item("Respuesta") = "Tarjeta " & drMs.Item("Tarjeta") & " No Permite Devolucion Canje"
                 Exit Function
             End If
         End If
@@ -1489,7 +1489,7 @@ Public Class TAPLibPunto
     ''' and 3.
     ''' </summary>
     Private Function CodigoProceso(ByVal Proceso As String, ByVal Empresa As String, ByVal Caja As String) As String
-        Return Proceso & Fto.AjustoTexto(Empresa, CType(2, NadFormato.TIPO_ALINTEXTO), 1, 6) & Fto.AjustoTexto(Caja, CType(2, NadFormato.TIPO_ALINTEXTO), 1, 3)
+        Return Proceso & Fto.AjustoTexto(Empresa, NadFormato.TIPO_ALINTEXTO.eDerecha, 1, 6) & Fto.AjustoTexto(Caja, NadFormato.TIPO_ALINTEXTO.eDerecha, 1, 3)
     End Function
 
     ' Moneda 0 Pesos 1 Dolares
@@ -1516,9 +1516,6 @@ Public Class TAPLibPunto
     End Function
 
     Private Function SumarTotalTarjeta(ByVal Empresa As String, ByVal Caja As String, ByVal IDTarjeta As System.Int16, ByVal IDTerminal As String, ByVal Moneda As Byte, ByVal Lote As Integer) As String
-        Dim Tc As Integer
-        Dim Td As Integer
-        Dim Ta As Integer
         Dim Mc As Decimal
         Dim Md As Decimal
         Dim Ma As Decimal
@@ -1538,11 +1535,7 @@ Public Class TAPLibPunto
         objTra.SumarTotalTarjeta(Empresa, Caja, IDTarjeta, IDTerminal, OPERACION_TARJETA.DevCanjePunto, Moneda, Lote, nD, Md)
         objTra.SumarTotalTarjeta(Empresa, Caja, IDTarjeta, IDTerminal, OPERACION_TARJETA.AnulCanjePunto, Moneda, Lote, nA, Ma)
 
-        Tc = nT
-        Td = nD
-        Ta = nA
-
-        If Tc <> 0 Or Td <> 0 Or Ta <> 0 Then
+        If nT <> 0 Or nD <> 0 Or nA <> 0 Then
             Dim nC As Int32
             Dim mNet As Decimal
 
@@ -1551,7 +1544,7 @@ Public Class TAPLibPunto
             ' Adds a combined count and the net C - (G + F). Zero and positives use 12 digits
             ' and negatives 11, so a negative net keeps 12 characters with its sign. For
             ' example, a net of -5.00 gives "-00000000500".
-            sCad = Format(Tc, "0000") & Format(Mc * 100, "000000000000") & Format(Td, "0000") & Format(Md * 100, "000000000000") & Format(Ta, "0000") & Format(Ma * 100, "000000000000") & Format(nC, "0000") & Format(mNet * 100, IIf(mNet >= 0, "000000000000", "00000000000"))
+            sCad = Format(nT, "0000") & Format(Mc * 100, "000000000000") & Format(nD, "0000") & Format(Md * 100, "000000000000") & Format(nA, "0000") & Format(Ma * 100, "000000000000") & Format(nC, "0000") & Format(mNet * 100, IIf(mNet >= 0, "000000000000", "00000000000"))
         End If
         Return sCad
     End Function
@@ -1810,18 +1803,18 @@ Public Class TAPLibPunto
         GrabarCajaLectura = 0
         Try
             Dim sClave As String
-            Dim nI As Integer
+            Dim nIdC As Integer
             sClave = NadTClave.ClaveK
-            nI = NadTClave.ClaveID
-            If nI = 0 Or sClave = "" Then
-                nI = 0
+            nIdC = NadTClave.ClaveID
+            If nIdC = 0 Or sClave = "" Then
+                nIdC = 0
                 sClave = objLibBase.PassBD
             End If
             Dim drLec As DataRow
 
             drLec = objCaj.CrearCajaLectura.NewRow
             drLec.Item("LecTexto") = objLibBase.EncCampoBD(sBanda, sClave)
-            drLec.Item("LecIDClave") = nI
+            drLec.Item("LecIDClave") = nIdC
             drLec.Item("LecEmpId") = objLibBase.Empresa
             drLec.Item("LecCajId") = objLibBase.Caja
             objCaj.GrabarCajaLectura(drLec)
